@@ -47,7 +47,7 @@ Public Class AutoSwitchUtility
                     Using acTrans As Transaction = database.TransactionManager.StartTransaction()
 
                         Dim layerTbl As LayerTable = DirectCast(acTrans.GetObject(database.LayerTableId, OpenMode.ForWrite), LayerTable)
-                        For Each _id As ObjectId In NewLayerDict
+                        For Each _id As ObjectId In NewLayerDict.ToArray()
                             ' A recorded id may have been erased, for example by undo, before this
                             ' runs.
                             If _id.IsValid AndAlso Not _id.IsErased Then

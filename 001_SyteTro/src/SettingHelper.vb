@@ -9,6 +9,10 @@ Public Class SettingHelper
 
     Public PropertyList As New List(Of PropertyPair)
     ''' <summary>
+    ''' The attributes of the root "configuration" element.
+    ''' </summary>
+    Public AttList As New List(Of PropertyPair.Att)
+    ''' <summary>
     ''' -1 means every property is saved. Otherwise only the first MaxPropertyCount entries are
     ''' written.
     ''' </summary>
@@ -17,8 +21,10 @@ Public Class SettingHelper
     Public Property Info As String
 
     Public Sub Save()
-        ' Save always builds the path from BasePath, while Load also accepts a full path.
-        Dim path As String = CommonConstant.BasePath & "\" & Name
+        ' Save() builds the path from BasePath; Save(path) takes a full path, as Load does.
+        Save(CommonConstant.BasePath & "\" & Name)
+    End Sub
+    Public Sub Save(path As String)
         Dim writeLen As Integer
         ' Create a new stream to write to the file
         Dim writer As XmlWriter
@@ -39,6 +45,9 @@ Public Class SettingHelper
         writer.WriteComment(Info)
         '<configuration>
         writer.WriteStartElement("configuration")
+        For Each att As PropertyPair.Att In AttList
+            writer.WriteAttributeString(att.Name, att.Value)
+        Next
 
         If Me.MaxPropertyCount = -1 Then
             writeLen = Me.PropertyList.Count
@@ -100,6 +109,11 @@ Public Class SettingHelper
                                 '          <Name>Value</Name>
                                 p.Value = reader.ReadString()
                                 Me.PropertyList.Add(p)
+                            Else
+                                For i As Integer = 0 To reader.AttributeCount - 1
+                                    reader.MoveToAttribute(i)
+                                    AttList.Add(New PropertyPair.Att(reader.Name, reader.Value))
+                                Next
                             End If
                         Case XmlNodeType.Comment
                             Me.Info &= vbCrLf & reader.Value
@@ -126,6 +140,12 @@ Public Class SettingHelper
         Dim pp As New PropertyPair(Name, value)
         PropertyList.Add(pp)
     End Sub
+    Public Function GetAtt(attName As String) As String
+        For Each att As PropertyPair.Att In AttList
+            If att.Name = attName Then Return att.Value
+        Next
+        Return ""
+    End Function
     Public Function GetProperty(Name As String) As String
         For Each p As PropertyPair In PropertyList
             If p.Name = Name Then
