@@ -47,11 +47,11 @@ Public Class AutoCADTagSelecter
             CBList.Clear()
 
             Try
-                For Each Tag In TagDict.TagList
+                For Each TagItem In TagDict.TagList
                     Dim NewCB As New CheckBox With {.Style = FindResource("CheckBoxButton"), .Background = New SolidColorBrush(Colors.White), .BorderBrush = FindResource("TextBorderColor"),
-            .Foreground = FindResource("TitleForeground"), .Content = Tag.TagName, .Tag = Tag, .Margin = New Thickness(3)}
+            .Foreground = FindResource("TitleForeground"), .Content = TagItem.TagName, .Tag = TagItem, .Margin = New Thickness(3)}
                     ' Set before the handlers are attached, so preselection raises no event.
-                    NewCB.IsChecked = DefaultSelect.Contains(Tag.TagID.ToString)
+                    NewCB.IsChecked = DefaultSelect.Contains(TagItem.TagID.ToString)
                     ' Insert before the last child to keep the Clear button at the end.
                     Panel.Children.Insert(Panel.Children.Count - 1, NewCB)
                     CBList.Add(NewCB)

@@ -9,6 +9,7 @@ Imports System.CodeDom.Compiler
 Module ScrollViewerExtension
     '判断ScrollViewer是否已经在底部
 
+    <System.Runtime.CompilerServices.Extension>
     Function IsOnBottom(ByVal SV As System.Windows.Controls.ScrollViewer) As Boolean
         Dim M_VerticalOffset As Double
         Dim M_ViewportHeight As Double
