@@ -44,7 +44,6 @@ Public Class MainWindow
         Dim Tags = AutoCADAPI.GetTagList()
         Dim Renders = RenderAPI.GetRenderList()
         Dispatcher.Invoke(Sub()
-                              WelcomeShow.Load(Welcome)
                               Dim KindDict As New Dictionary(Of String, String)
                               If Categories IsNot Nothing Then
                                   For Each Cate In Categories.Categoies
@@ -55,6 +54,8 @@ Public Class MainWindow
                               End If
                               KindSelecter.LoadKinds(KindDict)
                               TagClass = If(Tags, New AutoCADTagClass)
+                              WelcomeShow.TagClass = TagClass
+                              WelcomeShow.Load(Welcome)
                               TagSelecter.LoadTag(TagClass, "")
                               RenderWelcome.Load(Renders)
                               IsLoading = False

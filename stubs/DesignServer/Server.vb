@@ -2,7 +2,7 @@
 ' had). It answers exactly the calls of MelroVan's API classes from a data folder: the drawings,
 ' render sets, layer plans and banners stored there, and the accounts, favourites, comments and
 ' feedback that it keeps there. Its sign-in is a plain stand-in: any name signs in, and an account
-' is neither VIP nor company unless users.txt says so.
+' is neither VIP nor company unless a test's own call to SetPaid says so.
 Imports System.Collections.Specialized
 Imports System.Net
 Imports System.Text
@@ -156,10 +156,27 @@ Partial Public Class Server
     '------------------------------ accounts, favourites, comments ------------------------------
 
     ''' <summary>
-    ''' users.txt: "uid|name|vip|company|company name", one account a line; vip and company are 1 or 0.
+    ''' Paid state by UID: vip, company (1 or 0) and company name. Only a test's own call to SetPaid
+    ''' sets it; every other account is unpaid.
+    ''' </summary>
+    Private ReadOnly Paid As New Dictionary(Of String, String())
+
+    Public Sub SetPaid(ByVal Uid As String, ByVal Vip As Boolean, ByVal Company As Boolean, ByVal CompanyName As String)
+        SyncLock DataLock
+            Paid(Uid) = {If(Vip, "1", "0"), If(Company, "1", "0"), CompanyName}
+        End SyncLock
+    End Sub
+
+    ''' <summary>
+    ''' users.txt: "uid|name", one account a line; each account as "uid|name|vip|company|company name".
     ''' </summary>
     Private Function Users() As List(Of String())
-        Return ReadLines("users.txt").Select(Function(L) (L & "||||").Split("|"c)).ToList()
+        Return ReadLines("users.txt").Select(Function(L)
+                                                 Dim S = (L & "|").Split("|"c)
+                                                 Dim P As String() = Nothing
+                                                 If Not Paid.TryGetValue(S(0), P) Then P = {"0", "0", ""}
+                                                 Return {S(0), S(1)}.Concat(P).ToArray()
+                                             End Function).ToList()
     End Function
 
     Private Function User(ByVal Uid As String) As String()
@@ -175,7 +192,7 @@ Partial Public Class Server
         Dim U = All.FirstOrDefault(Function(X) X(1) = Name)
         If U Is Nothing Then
             U = {CStr(All.Select(Function(X) CInt(X(0))).DefaultIfEmpty(0).Max() + 1), Name, "0", "0", ""}
-            File.AppendAllLines(Path.Combine(Data, "users.txt"), {String.Join("|", U)})
+            File.AppendAllLines(Path.Combine(Data, "users.txt"), {U(0) & "|" & U(1)})
         End If
         Return U(0) & "|" & Enc(U(1)) & "|" & If(U(2) = "1", "1", "0") & "|" & If(U(3) = "1", "1", "0") & "|" & Enc(U(4))
     End Function

@@ -11,7 +11,7 @@ Public Class DesignServerFixture
 
     Public ReadOnly Data As String = Path.Combine(Path.GetTempPath(), "DesignServer" & Guid.NewGuid().ToString("N"))
     Public ReadOnly Site As String
-    Private ReadOnly Server As DesignServer.Server
+    Public ReadOnly Server As DesignServer.Server
 
     Public Sub New()
         Drawing("Beds\Single\bed", "tag=3|7", "recommend=1")
