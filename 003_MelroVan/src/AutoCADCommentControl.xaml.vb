@@ -85,11 +85,7 @@ Public Class AutoCADCommentControl
     ''' A posted comment shows when the list is loaded again; a failed one stays in the box.
     ''' </summary>
     Private Sub SendSub(id As Integer, Text As String)
-        Dim Done As Boolean = False
-        Try
-            Done = CommentAPI.AddComment(id, Text)
-        Catch ex As Exception
-        End Try
+        Dim Done As Boolean = CommentAPI.AddComment(id, Text)
         Dispatcher.Invoke(Sub()
                               CommentPanel.IsEnabled = CanComment
                               If Done Then

@@ -85,11 +85,7 @@ Public Class AutoCADLayerPlanItem
     End Sub
 
     Private Sub DownloadSub(id As Integer, Path As String)
-        Dim Done As Boolean = False
-        Try
-            Done = AutoCADAPI.GetLayerPlanFile(id, Path)
-        Catch ex As Exception
-        End Try
+        Dim Done As Boolean = AutoCADAPI.GetLayerPlanFile(id, Path)
         Dispatcher.Invoke(Sub()
                               UseButton.IsEnabled = True
                               If Done Then

@@ -14,15 +14,21 @@ Public Class Http
     ''' them, so callers encode their own values (FeedBackForm does).
     ''' </summary>
     Public Shared Function GetPOSTWebRequest(ByVal Url As String, ByVal Fields As Dictionary(Of String, String)) As HttpWebRequest
+        Dim Body As String = String.Join("&", Fields.Select(Function(F) HttpUtility.UrlEncode(F.Key) & "=" & F.Value))
+        Return Request(Url, "application/x-www-form-urlencoded", System.Text.Encoding.UTF8.GetBytes(Body))
+    End Function
+
+    ''' <summary>
+    ''' A POST request to Url with its body written.
+    ''' </summary>
+    Private Shared Function Request(ByVal Url As String, ByVal ContentType As String, ByVal Body As Byte()) As HttpWebRequest
         Dim Req As HttpWebRequest = CType(WebRequest.Create(Url), HttpWebRequest)
         Req.Method = "POST"
         Req.Timeout = Timeout
-        Req.ContentType = "application/x-www-form-urlencoded"
-        Dim Body As String = String.Join("&", Fields.Select(Function(F) HttpUtility.UrlEncode(F.Key) & "=" & F.Value))
-        Dim Bytes = System.Text.Encoding.UTF8.GetBytes(Body)
-        Req.ContentLength = Bytes.Length
+        Req.ContentType = ContentType
+        Req.ContentLength = Body.Length
         Using Strm = Req.GetRequestStream()
-            Strm.Write(Bytes, 0, Bytes.Length)
+            Strm.Write(Body, 0, Body.Length)
         End Using
         Return Req
     End Function
@@ -50,8 +56,15 @@ Public Class Http
     ''' The answer's text, or Nothing when the server fails to answer OK.
     ''' </summary>
     Public Shared Function Post(ByVal Url As String, ByVal FormFields As Dictionary(Of String, String)) As String
+        Return AnswerText(Function() GetPOSTWebRequest(Url, FormFields))
+    End Function
+
+    ''' <summary>
+    ''' The text that answers the request MakeRequest sends, or Nothing when sending or answering fails.
+    ''' </summary>
+    Private Shared Function AnswerText(ByVal MakeRequest As Func(Of HttpWebRequest)) As String
         Try
-            Using Rsp As HttpWebResponse = GetPOSTWebRequest(Url, FormFields).GetResponse()
+            Using Rsp As HttpWebResponse = MakeRequest().GetResponse()
                 Return GetResponseAsString(Rsp, System.Text.Encoding.UTF8)
             End Using
         Catch ex As Exception
@@ -81,22 +94,8 @@ Public Class Http
     ''' Uploads a file as the request body, with the fields in the query string. Returns the answer.
     ''' </summary>
     Public Shared Function Upload(ByVal Url As String, ByVal FormFields As Dictionary(Of String, String), ByVal FilePath As String) As String
-        Try
-            Dim Req As HttpWebRequest = CType(WebRequest.Create(Url & "?" & String.Join("&", FormFields.Select(Function(F) F.Key & "=" & F.Value))), HttpWebRequest)
-            Req.Method = "POST"
-            Req.Timeout = Timeout
-            Req.ContentType = "application/octet-stream"
-            Dim Bytes = File.ReadAllBytes(FilePath)
-            Req.ContentLength = Bytes.Length
-            Using Strm = Req.GetRequestStream()
-                Strm.Write(Bytes, 0, Bytes.Length)
-            End Using
-            Using Rsp As HttpWebResponse = Req.GetResponse()
-                Return GetResponseAsString(Rsp, System.Text.Encoding.UTF8)
-            End Using
-        Catch ex As Exception
-            Return Nothing
-        End Try
+        Return AnswerText(Function() Request(Url & "?" & String.Join("&", FormFields.Select(Function(F) F.Key & "=" & F.Value)),
+                                             "application/octet-stream", File.ReadAllBytes(FilePath)))
     End Function
 
     ''' <summary>

@@ -12,8 +12,7 @@ Public Class RenderClass
     ''' </summary>
     Public Shared Sub GetImage(ByVal Tile As RenderTileClass, ByVal Line As String, ByVal First As Boolean, ByVal Callback As Action)
         Dim Name As String = IO.Path.GetFileName(Line).ToLower
-        Dim TilePath As String = CommonConstant.RenderCachePath & "\" & MD5.CalStrMD5(Tile.ID & Tile.RealCategory & Name)
-        IO.Directory.CreateDirectory(CommonConstant.RenderCachePath)
+        Dim TilePath As String = Tile.CacheFile(Name)
         If First OrElse Not IO.File.Exists(TilePath) Then RenderAPI.GetImage(Line, First, TilePath)
         Callback()
     End Sub
@@ -24,7 +23,6 @@ Public Class RenderClass
     ''' </summary>
     Public Shared Sub GetSnapImage(ByVal Tile As RenderTileClass, ByVal Callback As Action)
         Dim T As New Thread(Sub()
-                                IO.Directory.CreateDirectory(CommonConstant.RenderCachePath)
                                 If Tile.ID <> 0 AndAlso Not IO.File.Exists(Tile.LocalImagePath) Then RenderAPI.GetCover(Tile)
                                 Callback()
                             End Sub) With {.IsBackground = True}

@@ -36,9 +36,16 @@ Public Class RenderTileClass
     ''' </summary>
     Public ReadOnly Property LocalImagePath As String
         Get
-            Return CommonConstant.RenderCachePath & "\" & MelroVan.MD5.CalStrMD5(ID & RealCategory & "cover.jpg")
+            Return CacheFile("cover.jpg")
         End Get
     End Property
+
+    ''' <summary>
+    ''' Where the set's image of that lower-case file name is cached, as RenderDetail.LoadImageSub computes it.
+    ''' </summary>
+    Public Function CacheFile(ByVal Name As String) As String
+        Return CommonConstant.RenderCachePath & "\" & MelroVan.MD5.CalStrMD5(ID & RealCategory & Name)
+    End Function
 
     Public Shared Function Parse(ByVal Line As String) As RenderTileClass
         Dim Tile As New RenderTileClass

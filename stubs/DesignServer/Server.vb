@@ -194,7 +194,7 @@ Partial Public Class Server
             U = {CStr(All.Select(Function(X) CInt(X(0))).DefaultIfEmpty(0).Max() + 1), Name, "0", "0", ""}
             File.AppendAllLines(Path.Combine(Data, "users.txt"), {U(0) & "|" & U(1)})
         End If
-        Return U(0) & "|" & Enc(U(1)) & "|" & If(U(2) = "1", "1", "0") & "|" & If(U(3) = "1", "1", "0") & "|" & Enc(U(4))
+        Return U(0) & "|" & Enc(U(1)) & "|" & U(2) & "|" & U(3) & "|" & Enc(U(4))
     End Function
 
     ''' <summary>
