@@ -69,7 +69,8 @@ Public Class AutoSwitchUtility
                             End If
                         Next
 
-                        ' Entities inside newly added block definitions are re-layered directly.
+                        ' Entities inside newly added block definitions are re-layered directly,
+                        ' creating the target first if needed, since their layer need not be new.
                         ' An exception here skips Commit, so the transaction is discarded on
                         ' dispose.
                         For Each _Blockid As ObjectId In NewBlockDict
@@ -79,6 +80,7 @@ Public Class AutoSwitchUtility
                                 For Each _id As ObjectId In BT
                                     Dim Ent As Autodesk.AutoCAD.DatabaseServices.Entity = DirectCast(acTrans.GetObject(_id, OpenMode.ForWrite), Autodesk.AutoCAD.DatabaseServices.Entity)
                                     If Settings.LayerSwitchDict.ContainsKey(Ent.Layer) Then
+                                        ConfirmLayer(database, acTrans, Settings.LayerSwitchDict(Ent.Layer))
                                         Ent.Layer = Settings.LayerSwitchDict(Ent.Layer)
                                     End If
                                 Next

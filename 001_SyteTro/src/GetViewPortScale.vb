@@ -30,9 +30,10 @@ Public Class GetViewPortScale
 
                     Dim filterlist(1) As TypedValue
                     filterlist(0) = New TypedValue(DxfCode.Start, RXObject.GetClass(GetType(Viewport)).DxfName)
-                    ' In selection filters "@" is a wildcard, so a backtick is put before it
-                    ' to match layout names that contain it literally.
-                    filterlist(1) = New TypedValue(DxfCode.LayoutName, tabName.Replace("@", "`@"))
+                    ' In selection filters "@", "#", "*" and the like are wildcards, so a
+                    ' backtick is put before each to match layout names that contain them
+                    ' literally.
+                    filterlist(1) = New TypedValue(DxfCode.LayoutName, Text.RegularExpressions.Regex.Replace(tabName, "[#@.*?~\[\]\-`,]", "`$0"))
 
                     Dim selectionFilter As New SelectionFilter(filterlist)
                     Dim psr As PromptSelectionResult = doc.Editor.SelectAll(selectionFilter)

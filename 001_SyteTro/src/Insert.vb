@@ -23,17 +23,20 @@ Public Class Insert
                 Dim ed As Editor = doc.Editor
 
                 Using trans As Transaction = db.TransactionManager.StartTransaction
-                    ' The side database is created with no default content and no document.
-                    Dim refDB As New Database(False, True)
-                    refDB.ReadDwgFile(filepath, IO.FileShare.Read, True, "")
-                    ' Loads the whole file into memory so the file is released before its
-                    ' contents are copied.
-                    refDB.CloseInput(True)
+                    ' The side database is created with no default content and no document,
+                    ' and disposed of once its contents are copied, also when reading fails.
+                    Dim btrId As ObjectId
+                    Using refDB As New Database(False, True)
+                        refDB.ReadDwgFile(filepath, IO.FileShare.Read, True, "")
+                        ' Loads the whole file into memory so the file is released before its
+                        ' contents are copied.
+                        refDB.CloseInput(True)
 
 
-                    ' The block is named after the file, e.g. "Door.dwg" gives "Door". The
-                    ' source database is kept unchanged.
-                    Dim btrId As ObjectId = db.Insert(IO.Path.GetFileNameWithoutExtension(filepath), refDB, True)
+                        ' The block is named after the file, e.g. "Door.dwg" gives "Door". The
+                        ' source database is kept unchanged.
+                        btrId = db.Insert(IO.Path.GetFileNameWithoutExtension(filepath), refDB, True)
+                    End Using
 
                     Dim btr As BlockTableRecord = trans.GetObject(btrId, OpenMode.ForRead)
 
@@ -42,7 +45,7 @@ Public Class Insert
                     Dim obitem As ObjectId
                     ' Only the first entity of the library drawing is looked at. If the
                     ' drawing is empty, obitem stays null, GetObject throws, and the outer
-                    ' handler ends the command with nothing inserted.
+                    ' handler ends the command with nothing inserted and says why.
                     For Each objid As ObjectId In btr
                         cnt += 1
                         If cnt > 1 Then
@@ -108,7 +111,9 @@ Public Class Insert
             ' Runs only after a successful commit and after the document lock is released.
             AutoSwitchUtility._Do()
         Catch ex As System.Exception
-
+            ' A missing or unreadable file or an empty library drawing ends the command here,
+            ' and the reason goes to the command line.
+            Application.DocumentManager.MdiActiveDocument.Editor.WriteMessage(vbLf & "插入失败：" & ex.Message)
         Finally
             DocReactor.AllowedObjectAppended = False
         End Try

@@ -39,44 +39,44 @@ Public Class SettingHelper
         '(optional) set the Wrter 
         '<?xml version="1.0" encoding="UTF-8" standalone="no" ?> 
         writer = Xml.XmlWriter.Create(path, writerSettings)
-        writer.WriteStartDocument(False)
-        ' Load appends each file comment to Info after a CRLF, so every load-and-save cycle adds
-        ' to this comment.
-        writer.WriteComment(Info)
-        '<configuration>
-        writer.WriteStartElement("configuration")
-        For Each att As PropertyPair.Att In AttList
-            writer.WriteAttributeString(att.Name, att.Value)
-        Next
-
-        If Me.MaxPropertyCount = -1 Then
-            writeLen = Me.PropertyList.Count
-        Else
-            writeLen = Math.Min(Me.MaxPropertyCount, Me.PropertyList.Count)
-        End If
-        For i As Integer = 0 To writeLen - 1
-            Dim p As PropertyPair = PropertyList(i)
-
-            '    <Property>
-            writer.WriteStartElement(p.Name)
-
-            '        <Name>Data0</Name>
-            For Each att As PropertyPair.Att In p.AttList
+        ' Disposing closes the file, also when a write throws.
+        Using writer
+            writer.WriteStartDocument(False)
+            ' Load takes Info from the file's comment, so a load-and-save cycle keeps it as it is.
+            writer.WriteComment(Info)
+            '<configuration>
+            writer.WriteStartElement("configuration")
+            For Each att As PropertyPair.Att In AttList
                 writer.WriteAttributeString(att.Name, att.Value)
             Next
-            '        <prop>abc</prop>
-            writer.WriteString(p.Value)
 
-            '    </Property>
+            If Me.MaxPropertyCount = -1 Then
+                writeLen = Me.PropertyList.Count
+            Else
+                writeLen = Math.Min(Me.MaxPropertyCount, Me.PropertyList.Count)
+            End If
+            For i As Integer = 0 To writeLen - 1
+                Dim p As PropertyPair = PropertyList(i)
+
+                '    <Property>
+                writer.WriteStartElement(p.Name)
+
+                '        <Name>Data0</Name>
+                For Each att As PropertyPair.Att In p.AttList
+                    writer.WriteAttributeString(att.Name, att.Value)
+                Next
+                '        <prop>abc</prop>
+                writer.WriteString(p.Value)
+
+                '    </Property>
+                writer.WriteEndElement()
+            Next
+
+            '</configuration>
             writer.WriteEndElement()
-        Next
-
-        '</configuration>
-        writer.WriteEndElement()
-        'End of the Document  
-        writer.WriteEndDocument()
-        'Close the XmlWriter object 
-        writer.Close()
+            'End of the Document  
+            writer.WriteEndDocument()
+        End Using
     End Sub
     Public Sub Load(Name As String)
         Dim path As String
@@ -90,37 +90,37 @@ Public Class SettingHelper
 
         If File.Exists(path) Then
             Try
-                Dim reader As XmlReader = XmlReader.Create(path)
-                'Parse the file. 
-                While (reader.Read())
-                    Select Case reader.NodeType
-                        Case XmlNodeType.Element
-                            ' Every element other than the root becomes a property, nested ones
-                            ' included. Duplicates are appended, and the lookups return the first
-                            ' one.
-                            If (reader.Name <> "configuration") Then
-                                Dim p As New PropertyPair(reader.Name, "")
-                                '          <Name Index='1'>Value</Name>
-                                For i As Integer = 0 To reader.AttributeCount - 1
-                                    reader.MoveToAttribute(i)
-                                    p.AttList.Add(New PropertyPair.Att(reader.Name, reader.Value))
-                                Next
+                Using reader As XmlReader = XmlReader.Create(path)
+                    'Parse the file. 
+                    While (reader.Read())
+                        Select Case reader.NodeType
+                            Case XmlNodeType.Element
+                                ' Every element other than the root becomes a property, nested ones
+                                ' included. Duplicates are appended, and the lookups return the first
+                                ' one.
+                                If (reader.Name <> "configuration") Then
+                                    Dim p As New PropertyPair(reader.Name, "")
+                                    '          <Name Index='1'>Value</Name>
+                                    For i As Integer = 0 To reader.AttributeCount - 1
+                                        reader.MoveToAttribute(i)
+                                        p.AttList.Add(New PropertyPair.Att(reader.Name, reader.Value))
+                                    Next
 
-                                '          <Name>Value</Name>
-                                p.Value = reader.ReadString()
-                                Me.PropertyList.Add(p)
-                            Else
-                                For i As Integer = 0 To reader.AttributeCount - 1
-                                    reader.MoveToAttribute(i)
-                                    AttList.Add(New PropertyPair.Att(reader.Name, reader.Value))
-                                Next
-                            End If
-                        Case XmlNodeType.Comment
-                            Me.Info &= vbCrLf & reader.Value
-                    End Select
-                End While
+                                    '          <Name>Value</Name>
+                                    p.Value = reader.ReadString()
+                                    Me.PropertyList.Add(p)
+                                Else
+                                    For i As Integer = 0 To reader.AttributeCount - 1
+                                        reader.MoveToAttribute(i)
+                                        AttList.Add(New PropertyPair.Att(reader.Name, reader.Value))
+                                    Next
+                                End If
+                            Case XmlNodeType.Comment
+                                Me.Info = reader.Value
+                        End Select
+                    End While
 
-                reader.Close()
+                End Using
 
             Catch ex As Exception
             End Try

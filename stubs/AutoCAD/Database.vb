@@ -19,6 +19,7 @@ Imports Autodesk.AutoCAD.Geometry
 
 Namespace Autodesk.AutoCAD.DatabaseServices
     Public Class Database
+        Implements IDisposable
         Friend ReadOnly Objects As New List(Of DBObject)
         Friend OpenTransactions As Integer
         Private ReadOnly layers As New LayerTable
@@ -184,6 +185,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             For Each o In Objects
                 o.WriteOpen = False
             Next
+        End Sub
+
+        ''' <summary>The drawing lives in memory only: disposing it drops its objects.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Objects.Clear()
         End Sub
 
         ''' <summary>The whole file was read by ReadDwgFile, so there is nothing left to load.</summary>

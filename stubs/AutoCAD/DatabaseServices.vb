@@ -222,8 +222,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Get
                 Return _layer
             End Get
+            ' In a drawing, the layer must be one of its layers, as AutoCAD requires.
             Set(value As String)
                 AssertWrite()
+                If Database IsNot Nothing AndAlso Not DirectCast(Database.LayerTableId.Target, LayerTable).Has(value) Then Throw New InvalidOperationException("eKeyNotFound")
                 _layer = value
             End Set
         End Property

@@ -103,6 +103,11 @@ Namespace Autodesk.AutoCAD.EditorInput
             Me.document = document
         End Sub
 
+        ''' <summary>Writes to the command line, which is the console here.</summary>
+        Public Sub WriteMessage(message As String)
+            Console.Write(message)
+        End Sub
+
         ''' <summary>What the user gives next: each Point3d moves the cursor there, the last one is picked;
         ''' Nothing is a cancel. The host fills it.</summary>
         Public ReadOnly Property Input As New Queue(Of Object)

@@ -61,6 +61,15 @@ Public Class InsertTests
     End Sub
 
     <Fact>
+    Public Sub AnOldLayerMappedInsideANewBlockGetsItsTargetMade()
+        WritePlan("默认", "DOOR-NEW=DOOR", "FRAME=F2")
+        Dim library = Host.Drawing("circle DOOR-NEW 1,0 0.5", "insert 0 Knob 2,0", "block Knob", "circle FRAME 0,0 0.1", "end")
+        Dim db = Host.Insert(Host.Drawing("layer FRAME"), library, New Point3d(0, 0, 0))
+        Assert.Equal({"layer 0", "layer FRAME", "layer DOOR", "layer F2", "circle DOOR 1,0,0 0.5",
+                      "insert 0 Knob 2,0,0 1 0", "block Knob", "circle F2 0,0,0 0.1", "end"}, Host.Lines(db))
+    End Sub
+
+    <Fact>
     Public Sub AMappingToTheSameNameInOtherCaseKeepsTheLayer()
         WritePlan("默认", "DOOR-NEW=door-new")
         Dim db = Host.Insert(Host.Drawing("layer 0"), Host.Drawing(Door), New Point3d(0, 0, 0))
