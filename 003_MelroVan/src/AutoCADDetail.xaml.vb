@@ -251,7 +251,6 @@ Public Class AutoCADDetail
             MainForm.ShowLoginForm()
         End If
         If LoginInfo.UID = "-1" Then Exit Sub
-        IsLoading = True
         Dim t As AutoCADTileClass = CurrentTile
         ' VIP tiles accept VIP or company accounts. Company tiles accept only company accounts.
         If t.VipFree Then
@@ -265,6 +264,7 @@ Public Class AutoCADDetail
                 Exit Sub
             End If
         End If
+        IsLoading = True
         Dim thread As New System.Threading.Thread(AddressOf DownLoadThreadSub)
         thread.IsBackground = True
         thread.Start(t)
@@ -290,30 +290,31 @@ Public Class AutoCADDetail
 
     ''' <summary>
     ''' Runs on a worker thread. UI changes go through the dispatcher, and the button is enabled
-    ''' again whether or not the call succeeded.
+    ''' again whether or not the call succeeded. The result goes to the tile the request was made
+    ''' for, and to the button only while that tile is still shown.
     ''' </summary>
-    Private Sub removefavsub(id As Integer)
-        If AutoCADAPI.RemoveFav(id) Then
+    Private Sub removefavsub(Tile As AutoCADTileClass)
+        If AutoCADAPI.RemoveFav(Tile.ID) Then
             Me.Dispatcher.Invoke(Sub()
                                      Toast.Show(MainForm, "取消收藏", Toast.Dock.bottom, New Thickness(200, 0, 0, 20))
-                                     favbutton.IsChecked = False
-                                     CurrentTile.Fav = False
-                                     If CurrentTile.AttachTileContorl IsNot Nothing Then
-                                         CurrentTile.Update()
+                                     If Tile.Equals(CurrentTile) Then favbutton.IsChecked = False
+                                     Tile.Fav = False
+                                     If Tile.AttachTileContorl IsNot Nothing Then
+                                         Tile.Update()
                                      End If
                                  End Sub)
         End If
         Me.Dispatcher.Invoke(Sub() favbutton.IsEnabled = True)
     End Sub
 
-    Private Sub collectsub(id As Integer)
-        If AutoCADAPI.AddFav(id) Then
+    Private Sub collectsub(Tile As AutoCADTileClass)
+        If AutoCADAPI.AddFav(Tile.ID) Then
             Me.Dispatcher.Invoke(Sub()
                                      Toast.Show(MainForm, "收藏成功", Toast.Dock.bottom, New Thickness(200, 0, 0, 20))
-                                     favbutton.IsChecked = True
-                                     CurrentTile.Fav = True
-                                     If CurrentTile.AttachTileContorl IsNot Nothing Then
-                                         CurrentTile.Update()
+                                     If Tile.Equals(CurrentTile) Then favbutton.IsChecked = True
+                                     Tile.Fav = True
+                                     If Tile.AttachTileContorl IsNot Nothing Then
+                                         Tile.Update()
                                      End If
                                  End Sub)
         End If
@@ -326,12 +327,12 @@ Public Class AutoCADDetail
         If CurrentTile.Fav Then
             Dim thread As New System.Threading.Thread(AddressOf removefavsub)
             thread.IsBackground = True
-            thread.Start(CurrentTile.ID)
+            thread.Start(CurrentTile)
             Exit Sub
         Else
             Dim thread As New System.Threading.Thread(AddressOf collectsub)
             thread.IsBackground = True
-            thread.Start(CurrentTile.ID)
+            thread.Start(CurrentTile)
         End If
     End Sub
 

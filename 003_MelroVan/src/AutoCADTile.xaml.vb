@@ -7,7 +7,7 @@ Imports System.Windows.Media.Imaging
 
 Public Class AutoCADTile
     '为了保证上传不冲突
-    Public Shared PutInLock As Boolean = False
+    Public Shared PutInLock As Integer = 0
     Public Property Header As String
         Set(value As String)
             Title.Text = value
@@ -203,12 +203,11 @@ Public Class AutoCADTile
     Friend Sub PutInThreadSub()
 
         ' PutInLock is Shared, so every tile waits here until no other tile's upload or edit is
-        ' running. It is cleared in Finally, so a failed or throwing call still lets the next tile
-        ' proceed.
-        Do While PutInLock
+        ' running; the test and the set are one atomic step, so two tiles cannot both pass. It is
+        ' cleared in Finally, so a failed or throwing call still lets the next tile proceed.
+        Do While Interlocked.CompareExchange(PutInLock, 1, 0) <> 0
             Thread.Sleep(50)
         Loop
-        PutInLock = True
 
         Try
 
@@ -267,7 +266,7 @@ Public Class AutoCADTile
                            End Sub)
         Finally
 
-            PutInLock = False
+            PutInLock = 0
 
         End Try
     End Sub
@@ -470,12 +469,12 @@ Public Class AutoCADTile
         End If
     End Sub
     Private Sub favbutton_Click(sender As Object, e As RoutedEventArgs) Handles favbutton.Click
-        ' While UID is "-1" the button does nothing, and the context menu's favourite item is
+        ' Clicking the RadioButton changes IsChecked at once. This puts it back to Tile.Fav so
+        ' the mark only changes when the server call succeeds.
+        favbutton.IsChecked = Tile.Fav
+        ' While UID is "-1" the button does nothing else, and the context menu's favourite item is
         ' disabled.
         If LoginInfo.UID <> "-1" Then
-            ' Clicking the RadioButton changes IsChecked at once. This puts it back to Tile.Fav so
-            ' the mark only changes when the server call succeeds.
-            favbutton.IsChecked = Tile.Fav
             Call ToggleFav()
 
         End If

@@ -21,9 +21,9 @@ Module ScrollViewerExtension
         ' At offset 0 the result is False even when the content fits inside the viewport; only the
         ' scrollbar check below can turn it True.
         If M_VerticalOffset <> 0 Then
-            ' This needs exact equality: offset 300 plus viewport 200 against extent 500 gives
-            ' True, but an extent of 500.5 gives False.
-            If M_VerticalOffset + M_ViewportHeight = M_ExtentHeight Then
+            ' Offset plus viewport within a pixel of the extent counts as bottom, since layout can
+            ' leave fractions: offset 300 plus viewport 200 against extent 500 or 500.5 gives True.
+            If M_VerticalOffset + M_ViewportHeight >= M_ExtentHeight - 1 Then
                 R = True
             Else
                 R = False

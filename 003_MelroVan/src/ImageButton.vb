@@ -12,17 +12,16 @@ Public Class ImageButton
         Me.Image = Nothing
     End Sub
     ''' <summary>
-    ''' Image reads and writes the private field.
+    ''' Image reads and writes this registered dependency property, so styles and bindings see it.
     ''' </summary>
-    Public Shared ImagePropety As DependencyProperty = DependencyProperty.Register("Image", GetType(ImageSource), GetType(ImageButton))
+    Public Shared ImageProperty As DependencyProperty = DependencyProperty.Register("Image", GetType(ImageSource), GetType(ImageButton))
 
-    Private _Image As ImageSource
     Public Property Image As ImageSource
         Set(value As ImageSource)
-            _Image = value
+            SetValue(ImageProperty, value)
         End Set
         Get
-            Return _Image
+            Return GetValue(ImageProperty)
         End Get
     End Property
 

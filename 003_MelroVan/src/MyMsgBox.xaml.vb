@@ -47,9 +47,10 @@ Public Class MyMsgBox
                 CancelButtonLabel.Content = "取消"
         End Select
         ' The WPF Image needs an ImageSource, so the GDI+ bitmap is re-encoded as PNG and loaded
-        ' through a stream.
+        ' through a stream; the bitmap, fetched fresh each time, is then disposed.
         Dim image As MemoryStream = New MemoryStream()
         picture.Save(image, ImageFormat.Png)
+        picture.Dispose()
         Dim bitmap As Media.Imaging.BitmapImage = New Media.Imaging.BitmapImage()
         bitmap.BeginInit()
         bitmap.StreamSource = image

@@ -161,15 +161,16 @@ Public Class RenderDetail
         DownAll.IsEnabled = True
         LoadImageThread = New Thread(AddressOf LoadImageSub)
         LoadImageThread.IsBackground = True
-        LoadImageThread.Start()
+        LoadImageThread.Start(CurrentTile)
     End Sub
     ''' <summary>
-    ''' This runs on a background thread. Any change to SP must go through Dispatcher.Invoke.
+    ''' This runs on a background thread. Any change to SP must go through Dispatcher.Invoke. Tile is
+    ''' the set it was started for, and its images are added only while that set is still shown.
     ''' </summary>
-    Private Sub LoadImageSub()
+    Private Sub LoadImageSub(ByVal Tile As RenderTileClass)
         Dim RenderDirs() As String
         Try
-            RenderDirs = RenderAPI.GetImageList(CurrentTile.RealCategory, CurrentTile.ID)
+            RenderDirs = RenderAPI.GetImageList(Tile.RealCategory, Tile.ID)
             Dim First As Boolean = True
             For Each Line In RenderDirs
                 If Line = "" Then Continue For
@@ -177,17 +178,19 @@ Public Class RenderDetail
                 If name = "cover.jpg" Then Continue For
                 ' The cache file is named by hashing ID, RealCategory and the lower-cased file
                 ' name. The same image of the same set therefore always maps to the same path.
-                Dim TilePath As String = CommonConstant.RenderCachePath & "\" & MD5.CalStrMD5(CurrentTile.ID & CurrentTile.RealCategory & name)
-                RenderClass.GetImage(CurrentTile, Line, First, Sub()
+                Dim TilePath As String = CommonConstant.RenderCachePath & "\" & MD5.CalStrMD5(Tile.ID & Tile.RealCategory & name)
+                RenderClass.GetImage(Tile, Line, First, Sub()
                                                                    ' An image is added only if its cache file exists
                                                                    ' once GetImage calls back. Missing files are
                                                                    ' skipped without notice.
                                                                    If IO.File.Exists(TilePath) Then
                                                                        Me.Dispatcher.Invoke(Sub()
-                                                                                                Dim TileC As New RenderImage
-                                                                                                TileC.LocalPath = TilePath
-                                                                                                TileC.Width = SP.ActualWidth - 10
-                                                                                                SP.Children.Add(TileC)
+                                                                                                If Tile.Equals(CurrentTile) Then
+                                                                                                    Dim TileC As New RenderImage
+                                                                                                    TileC.LocalPath = TilePath
+                                                                                                    TileC.Width = SP.ActualWidth - 10
+                                                                                                    SP.Children.Add(TileC)
+                                                                                                End If
                                                                                             End Sub)
                                                                    End If
                                                                End Sub)
@@ -260,27 +263,28 @@ Public Class RenderDetail
     End Sub
     ''' <summary>
     ''' This runs on a worker thread. The button is re-enabled whether or not the request succeeded.
+    ''' The result goes to the set the request was made for, and to the button only while it is shown.
     ''' </summary>
-    Private Sub removefavsub(ByVal id As Integer)
-        If RenderAPI.RemoveFav(CStr(id)) Then
+    Private Sub removefavsub(ByVal Tile As RenderTileClass)
+        If RenderAPI.RemoveFav(CStr(Tile.ID)) Then
             Me.Dispatcher.Invoke(Sub()
                                      Toast.Show(CommonConstant.MainForm, "取消收藏", Toast.Dock.bottom, New Thickness(0, 0, 0, 70))
-                                     favbutton.IsChecked = False
-                                     CurrentTile.Fav = False
-                                     If CurrentTile.AttachTileContorl IsNot Nothing Then CurrentTile.Update()
+                                     If Tile.Equals(CurrentTile) Then favbutton.IsChecked = False
+                                     Tile.Fav = False
+                                     If Tile.AttachTileContorl IsNot Nothing Then Tile.Update()
                                  End Sub)
         End If
         Me.Dispatcher.Invoke(Sub()
                                  favbutton.IsEnabled = True
                              End Sub)
     End Sub
-    Private Sub collectsub(ByVal id As Integer)
-        If RenderAPI.AddFav(CStr(id)) Then
+    Private Sub collectsub(ByVal Tile As RenderTileClass)
+        If RenderAPI.AddFav(CStr(Tile.ID)) Then
             Me.Dispatcher.Invoke(Sub()
                                      Toast.Show(CommonConstant.MainForm, "收藏成功", Toast.Dock.bottom, New Thickness(0, 0, 0, 70))
-                                     favbutton.IsChecked = True
-                                     CurrentTile.Fav = True
-                                     If CurrentTile.AttachTileContorl IsNot Nothing Then CurrentTile.Update()
+                                     If Tile.Equals(CurrentTile) Then favbutton.IsChecked = True
+                                     Tile.Fav = True
+                                     If Tile.AttachTileContorl IsNot Nothing Then Tile.Update()
                                  End Sub)
         End If
         Me.Dispatcher.Invoke(Sub()
@@ -294,11 +298,11 @@ Public Class RenderDetail
         If CurrentTile.Fav Then
             Dim CancelThread As New Thread(AddressOf removefavsub)
             CancelThread.IsBackground = True
-            CancelThread.Start(CurrentTile.ID)
+            CancelThread.Start(CurrentTile)
         Else
             Dim CollectThread As New Thread(AddressOf collectsub)
             CollectThread.IsBackground = True
-            CollectThread.Start(CurrentTile.ID)
+            CollectThread.Start(CurrentTile)
         End If
     End Sub
     ''' <summary>

@@ -40,8 +40,9 @@ Partial Public Class RenderImageEditor
         End Get
         Set(value As String)
             If UrlPropertyValue <> value Then
-                ' The URL is stored only after the picture loads. On failure the tile reverts to
-                ' the add placeholder with an empty URL and stays a placeholder.
+                ' The URL is stored only after the picture loads. On failure a placeholder tile
+                ' reverts to the add placeholder with an empty URL and stays a placeholder; a
+                ' picture tile keeps its picture and URL.
                 Try
                     Image.Source = New BitmapImage(New Uri(value))
                     UrlPropertyValue = value
@@ -57,8 +58,10 @@ Partial Public Class RenderImageEditor
 
                     Temp = False
                 Catch ex As Exception
-                    Image.Source = New BitmapImage(New Uri("pack://application:,,,/MelroVan;component/Resources/add.png"))
-                    UrlPropertyValue = ""
+                    If Temp Then
+                        Image.Source = New BitmapImage(New Uri("pack://application:,,,/MelroVan;component/Resources/add.png"))
+                        UrlPropertyValue = ""
+                    End If
                     MyMsgBox.ShowDialog(CommonConstant.MainForm, "无效文件", "你选择的图形文件无效，请重新选择", MyMsgBox.MsgBoxStyle.Warning, True, False)
                 End Try
             End If
@@ -104,6 +107,8 @@ Partial Public Class RenderImageEditor
         End If
     End Sub
     Private Sub RenderImageEditor_MouseLeave(sender As Object, e As MouseEventArgs) Handles Me.MouseLeave
+        ' A press on the picture that is released elsewhere must not count for a later release.
+        ImageDown = False
         If Not Temp Then
             Dim da As New Animation.DoubleAnimation
             da.Duration = New Duration(TimeSpan.FromMilliseconds(200))

@@ -31,7 +31,7 @@ Public Class Toast
             Case Dock.top
                 Toast.WindowStartupLocation = WindowStartupLocation.Manual
                 Toast.Left = sender.Left + (sender.ActualWidth - Toast.Width) / 2 + margin.Left / 2
-                Toast.Top = 50 + margin.Top + margin.Top / 2
+                Toast.Top = sender.Top + 50 + margin.Top / 2
             Case Dock.bottom
                 Toast.WindowStartupLocation = WindowStartupLocation.Manual
                 Toast.Left = sender.Left + (sender.ActualWidth - Toast.Width) / 2 + margin.Left / 2
