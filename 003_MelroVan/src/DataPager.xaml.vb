@@ -135,9 +135,10 @@ Partial Public Class DataPager
                 Next
             End If
         Else
-            ' The cutoff of 6 pages from either end is fixed and does not follow MaxDisplay. With
-            ' MaxDisplay 15 it keeps the middle run below from reaching page 1 or page Count.
-            If CurrentPage <= 6 Then
+            ' The cutoff of 7 pages from either end is fixed and does not follow MaxDisplay. With
+            ' MaxDisplay 15 it keeps the middle run below off page 2 and page Count - 1, so each
+            ' ellipsis stands for at least one page and no page shows twice.
+            If CurrentPage <= 7 Then
                 For i = 1 To CurrentPage - 1
                     N = New Button With {.Content = i, .Style = FindResource("DataPagerNumber"), .Background = FindResource("Background"), .Foreground = FindResource("TitleForeground")}
                     AddHandler N.Click, AddressOf N_Click
@@ -155,7 +156,7 @@ Partial Public Class DataPager
                 N = New Button With {.Content = Count, .Style = FindResource("DataPagerNumber"), .Background = FindResource("Background"), .Foreground = FindResource("TitleForeground")}
                 AddHandler N.Click, AddressOf N_Click
                 PagerPanel.Children.Add(N)
-            ElseIf CurrentPage > Count - 6 Then
+            ElseIf CurrentPage > Count - 7 Then
                 N = New Button With {.Content = 1, .Style = FindResource("DataPagerNumber"), .Background = FindResource("Background"), .Foreground = FindResource("TitleForeground")}
                 AddHandler N.Click, AddressOf N_Click
                 PagerPanel.Children.Add(N)
