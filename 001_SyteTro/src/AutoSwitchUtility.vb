@@ -11,23 +11,23 @@ Imports System.Collections.Generic
 ''' named in the mapping.
 ''' </summary>
 Public Class AutoSwitchUtility
-    Public Shared NewLayerDict As New List(Of ObjectId)
-    Public Shared NewBlockDict As New List(Of ObjectId)
-    Public Shared BlkRefDict As New List(Of ObjectId)
+    Public Shared NewLayerIds As New List(Of ObjectId)
+    Public Shared NewBlockIds As New List(Of ObjectId)
+    Public Shared BlockReferenceIds As New List(Of ObjectId)
 
     Public Shared Sub AddDbObject(OB As DBObject)
         ' The three types are distinct, so each object lands in at most one list, and Contains
         ' keeps each list free of duplicates.
-        If TypeOf OB Is LayerTableRecord AndAlso Not NewLayerDict.Contains(OB.ObjectId) Then
-            NewLayerDict.Add(OB.ObjectId)
+        If TypeOf OB Is LayerTableRecord AndAlso Not NewLayerIds.Contains(OB.ObjectId) Then
+            NewLayerIds.Add(OB.ObjectId)
         End If
 
-        If TypeOf OB Is BlockTableRecord AndAlso Not NewBlockDict.Contains(OB.ObjectId) Then
-            NewBlockDict.Add(OB.ObjectId)
+        If TypeOf OB Is BlockTableRecord AndAlso Not NewBlockIds.Contains(OB.ObjectId) Then
+            NewBlockIds.Add(OB.ObjectId)
         End If
 
-        If TypeOf OB Is BlockReference AndAlso Not BlkRefDict.Contains(OB.ObjectId) Then
-            BlkRefDict.Add(OB.ObjectId)
+        If TypeOf OB Is BlockReference AndAlso Not BlockReferenceIds.Contains(OB.ObjectId) Then
+            BlockReferenceIds.Add(OB.ObjectId)
         End If
     End Sub
 
@@ -35,7 +35,7 @@ Public Class AutoSwitchUtility
         Try
             ' Runs only when both new layers and new block definitions were recorded. Otherwise
             ' nothing changes, but the lists are still cleared below.
-            If NewLayerDict.Count <> 0 AndAlso NewBlockDict.Count <> 0 Then
+            If NewLayerIds.Count <> 0 AndAlso NewBlockIds.Count <> 0 Then
                 ' Settings are reloaded on every run, so edits to the mapping take effect without
                 ' a restart.
                 Settings.LoadSettings()
@@ -47,14 +47,14 @@ Public Class AutoSwitchUtility
                     Using acTrans As Transaction = database.TransactionManager.StartTransaction()
 
                         Dim layerTbl As LayerTable = DirectCast(acTrans.GetObject(database.LayerTableId, OpenMode.ForWrite), LayerTable)
-                        For Each _id As ObjectId In NewLayerDict.ToArray()
+                        For Each _id As ObjectId In NewLayerIds.ToArray()
                             ' A recorded id may have been erased, for example by undo, before this
                             ' runs.
                             If _id.IsValid AndAlso Not _id.IsErased Then
                                 ' A failure here skips only this layer.
                                 Try
-                                    Dim Value = DirectCast(acTrans.GetObject(_id, OpenMode.ForRead), LayerTableRecord)
-                                    Dim layer As String = Value.Name
+                                    Dim layerRecord = DirectCast(acTrans.GetObject(_id, OpenMode.ForRead), LayerTableRecord)
+                                    Dim layer As String = layerRecord.Name
                                     ' A mapped layer has its entities moved to the target,
                                     ' creating the target first if needed, and is queued for
                                     ' removal.
@@ -73,7 +73,7 @@ Public Class AutoSwitchUtility
                         ' creating the target first if needed, since their layer need not be new.
                         ' An exception here skips Commit, so the transaction is discarded on
                         ' dispose.
-                        For Each _Blockid As ObjectId In NewBlockDict
+                        For Each _Blockid As ObjectId In NewBlockIds
                             If _Blockid.IsValid AndAlso Not _Blockid.IsErased Then
                                 Dim BT As BlockTableRecord = DirectCast(acTrans.GetObject(_Blockid, OpenMode.ForWrite), BlockTableRecord)
 
@@ -89,7 +89,7 @@ Public Class AutoSwitchUtility
 
                         ' Refreshes each new reference so changes inside its definition show.
                         ' Failures are ignored.
-                        For Each pObjectId As ObjectId In BlkRefDict
+                        For Each pObjectId As ObjectId In BlockReferenceIds
                             If pObjectId.IsValid AndAlso Not pObjectId.IsErased Then
                                 Dim pBlockReference As BlockReference = DirectCast(acTrans.GetObject(pObjectId, OpenMode.ForWrite), BlockReference)
                                 Try
@@ -104,8 +104,8 @@ Public Class AutoSwitchUtility
                         database.Purge(deleteList)
                         For Each _id As ObjectId In deleteList
                             Try
-                                Dim TVar = DirectCast(acTrans.GetObject(_id, OpenMode.ForWrite), LayerTableRecord)
-                                TVar.Erase(True)
+                                Dim layerRecord = DirectCast(acTrans.GetObject(_id, OpenMode.ForWrite), LayerTableRecord)
+                                layerRecord.Erase(True)
                             Catch ex As Exception
                             End Try
                         Next
@@ -124,9 +124,9 @@ Public Class AutoSwitchUtility
     End Sub
 
     Public Shared Sub Clear()
-        NewLayerDict.Clear()
-        NewBlockDict.Clear()
-        BlkRefDict.Clear()
+        NewLayerIds.Clear()
+        NewBlockIds.Clear()
+        BlockReferenceIds.Clear()
     End Sub
 
 
@@ -138,7 +138,7 @@ Public Class AutoSwitchUtility
 
         Dim values As New List(Of TypedValue)()
         ' SelectAll finds entities in layouts, not those inside block definitions.
-        values.Add(New TypedValue(CInt(DxfCode.LayerName), OldLayer))
+        values.Add(New TypedValue(DxfCode.LayerName, OldLayer))
 
         Dim filter As New SelectionFilter(values.ToArray())
 

@@ -12,7 +12,7 @@ Public Class DocReactor
     ''' <summary>
     ''' Hooks the active document now and each document created later.
     ''' </summary>
-    Public Shared Sub AddReater()
+    Public Shared Sub AddReactors()
         AddReactor(Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument)
         AddHandler Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.DocumentCreated, AddressOf DocumentCreated
     End Sub

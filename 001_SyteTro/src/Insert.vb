@@ -20,7 +20,6 @@ Public Class Insert
 
             Using dl As DocumentLock = doc.LockDocument
                 Dim db As Database = doc.Database
-                Dim ed As Editor = doc.Editor
 
                 Using trans As Transaction = db.TransactionManager.StartTransaction
                     ' The side database is created with no default content and no document,
@@ -93,7 +92,7 @@ Public Class Insert
                         ' The ActiveX Explode adds the exploded entities to the reference's
                         ' owner. The reference must already be in the database, and it is
                         ' erased afterwards so only the pieces remain.
-                        Dim obj As Object() = CType(blkref.AcadObject, Object).Explode()
+                        blkref.AcadObject.Explode()
                         blkref.Erase()
                     End If
                     Try

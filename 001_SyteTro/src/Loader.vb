@@ -9,7 +9,7 @@ Public Class Loader
     Public Sub Initialize() Implements IExtensionApplication.Initialize
         WinAPI.SaveHandleToCache(Application.MainWindow.Handle)
         WinAPI.SetHook()
-        DocReactor.AddReater()
+        DocReactor.AddReactors()
     End Sub
     Public Sub Terminate() Implements IExtensionApplication.Terminate
 

@@ -29,16 +29,13 @@ Public Class WinAPI
     Public Class CallWProc
         Inherits NativeWindow
         Protected Overrides Sub WndProc(ByRef m As Message)
-            Dim ss = m.Msg
-            Select Case ss
+            Select Case m.Msg
                 Case WindowsMSG.WM_SETFOCUS 'Activate
                     ' On every focus, write a file named after this window's handle so the
                     ' companion application can find the window that is active now.
                     WinAPI.SaveHandleToCache(m.HWnd)
-                    Exit Select
                 Case WindowsMSG.WM_COPYDATA
-                    Dim obj As Object = System.Runtime.InteropServices.Marshal.PtrToStructure(m.LParam, GetType(CopyDataHelper.COPYDATASTRUCT))
-                    Dim cds As CopyDataHelper.COPYDATASTRUCT = DirectCast(obj, CopyDataHelper.COPYDATASTRUCT)
+                    Dim cds As CopyDataHelper.COPYDATASTRUCT = DirectCast(System.Runtime.InteropServices.Marshal.PtrToStructure(m.LParam, GetType(CopyDataHelper.COPYDATASTRUCT)), CopyDataHelper.COPYDATASTRUCT)
                     Dim helper As New CopyDataHelper.MessageHelper(cds.lpData)
                     Select Case helper.Title
                         ' A payload that does not split into four fields keeps the default title
@@ -58,11 +55,8 @@ Public Class WinAPI
                                         ' after this message returns, and it is not echoed.
                                         Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.SendStringToExecute("DratenoDesignInsert" & vbLf, True, False, False)
                                     End If
-                                    Exit Select
                             End Select
-                            Exit Select
                     End Select
-                    Exit Select
             End Select
 
 

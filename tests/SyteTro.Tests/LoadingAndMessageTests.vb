@@ -11,7 +11,7 @@ Public Class LoadingAndMessageTests
                              Using tr = doc.Database.TransactionManager.StartTransaction()
                                  Dim table = DirectCast(tr.GetObject(doc.Database.LayerTableId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite), LayerTable)
                                  Dim id = table.Add(New LayerTableRecord With {.Name = "NEW"})
-                                 Assert.Contains(id, AutoSwitchUtility.NewLayerDict)
+                                 Assert.Contains(id, AutoSwitchUtility.NewLayerIds)
                              End Using
                          Next
                      Finally
