@@ -18,15 +18,15 @@ Public Class Protocol
             key.SetValue("", "DratenoProtocol")
             key.SetValue("URL Protocol", ApplicationPath)
 
-            Dim subKey As RegistryKey = key.CreateSubKey("DefaultIcon")
-            subKey.SetValue("", ApplicationPath & ",1")
-            subKey.Close()
+            Dim IconKey As RegistryKey = key.CreateSubKey("DefaultIcon")
+            IconKey.SetValue("", ApplicationPath & ",1")
+            IconKey.Close()
 
-            Dim subKey2 As RegistryKey = key.CreateSubKey("shell\open\command")
+            Dim CommandKey As RegistryKey = key.CreateSubKey("shell\open\command")
             ' Windows replaces %1 with the clicked link; quoting it and the path keeps each one a
             ' single argument even when it contains spaces.
-            subKey2.SetValue("", String.Format("""{0}"" ""%1""", ApplicationPath))
-            subKey2.Close()
+            CommandKey.SetValue("", String.Format("""{0}"" ""%1""", ApplicationPath))
+            CommandKey.Close()
 
             key.Close()
 
