@@ -140,9 +140,7 @@ Public Class AutoCADDetail
                                                                        ' so the image is set only if this tile is still
                                                                        ' shown.
                                                                        If CurrentTile.Equals(t) Then
-                                                                           Dim bitmap As BitmapImage
-                                                                           bitmap = New BitmapImage(New Uri(t.LocalImagePath))
-                                                                           TileIcon.Source = bitmap
+                                                                           TileIcon.Source = New BitmapImage(New Uri(t.LocalImagePath))
                                                                        End If
                                                                    Catch ex2 As Exception
                                                                        TileIcon.Source = New BitmapImage(New Uri("pack://application:,,,/MelroVan;component/Resources/tileback_b.png"))

@@ -98,20 +98,20 @@ Public Class AutoCADPlanForm
     ''' </summary>
     Private Sub LoadOnlineSub()
         Try
-            Dim tmp = AutoCADAPI.GetLayerPlanList(CurrentPage)
+            Dim PlanLines = AutoCADAPI.GetLayerPlanList(CurrentPage)
             ' An empty page means the catalogue is exhausted; EndLoad then blocks all later
             ' requests.
-            If tmp.Count = 0 Then
+            If PlanLines.Count = 0 Then
                 EndLoad = True
             Else
-                For Each i As String In tmp
+                For Each Line As String In PlanLines
                     ' Each entry holds five fields in the form id|title|info|writer|writerId.
-                    Dim str = i.Split("|")
-                    Dim PlanID As Integer = CInt(str(0))
-                    Dim PlanTitle As String = str(1)
-                    Dim PlanInfo As String = str(2)
-                    Dim PlanWriter As String = str(3)
-                    Dim WriterID As Integer = CInt(str(4))
+                    Dim Fields = Line.Split("|")
+                    Dim PlanID As Integer = CInt(Fields(0))
+                    Dim PlanTitle As String = Fields(1)
+                    Dim PlanInfo As String = Fields(2)
+                    Dim PlanWriter As String = Fields(3)
+                    Dim WriterID As Integer = CInt(Fields(4))
                     Dispatcher.Invoke(
                         Sub()
                             Dim Plan As AutoCADLayerPlanItem = New AutoCADLayerPlanItem With {.PlanForm = Me}

@@ -154,7 +154,6 @@ Public Class AutoCADTile
 
 
     '修改类型
-    Private T As Thread
     Private ChangeKindThread As Thread
     Public Sub ChangKind(realCate As String, realkind As String)
 

@@ -7,8 +7,7 @@ Public Class AutoCADWelcomeShow
         Me.Panel.Children.Clear()
         ' At most ten tiles fill two rows of five, e.g. i = 7 goes to row 1, column 2.
         For i = 0 To Math.Min(9, CS.Count - 1)
-            Dim A = CS(i)
-            Dim Tile As New AutoCADTile(A)
+            Dim Tile As New AutoCADTile(CS(i))
             ' All tiles share one list.
             Tile.TileList = TileList
             Tile.TagClass = TagClass

@@ -76,7 +76,6 @@ Public Class FeedBackForm
                                 )
             Dim Req As HttpWebRequest = Nothing
             Dim Rsp As HttpWebResponse = Nothing
-            Dim Strm As Stream = Nothing
             Try
                 Req = Http.GetPOSTWebRequest(Address, pdict)
                 Rsp = CType(Req.GetResponse(), HttpWebResponse)
@@ -99,7 +98,6 @@ Public Class FeedBackForm
             Finally
                 If (Req IsNot Nothing) Then Req.Abort()
                 If (Rsp IsNot Nothing) Then Rsp.Close()
-                If (Strm IsNot Nothing) Then Strm.Dispose()
             End Try
         Catch ex As Exception
         End Try

@@ -84,13 +84,13 @@ Public Class ImageMarquee
     ''' back loops must run before the neighbours are set.
     ''' </summary>
     Private Sub FreshPosition(Index As Integer) ' 刷新跑马灯位置
-        Dim Currn = MCList(Index)
+        Dim Current = MCList(Index)
         Select Case MCList.Count
             Case 1
-                Currn.Postion = MarqueeContorl.MyPositon.current
+                Current.Postion = MarqueeContorl.MyPositon.current
             Case 2
                 ' With two banners the other one is next when index 0 is current, otherwise prev.
-                Currn.Postion = MarqueeContorl.MyPositon.current
+                Current.Postion = MarqueeContorl.MyPositon.current
                 If Index = 0 Then
                     MCList.Last.Postion = MarqueeContorl.MyPositon.Next
                 Else

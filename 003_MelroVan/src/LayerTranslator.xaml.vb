@@ -109,12 +109,12 @@ Public Class LayerTranslator
             ' is skipped by the check below.
             For Each item As LayerTranslatorItem In Panel.Children
                 If item.OlayerName <> "" Then
-                    Dim Property1 As New SettingHelper.PropertyPair("layer", "")
+                    Dim LayerProperty As New SettingHelper.PropertyPair("layer", "")
 
-                    Property1.AttList.Add(New SettingHelper.PropertyPair.Att("olayer", item.OlayerName))
-                    Property1.AttList.Add(New SettingHelper.PropertyPair.Att("tlayer", item.TlayerName))
-                    Property1.AttList.Add(New SettingHelper.PropertyPair.Att("remark", item.RemarkStr))
-                    setting.PropertyList.Add(Property1)
+                    LayerProperty.AttList.Add(New SettingHelper.PropertyPair.Att("olayer", item.OlayerName))
+                    LayerProperty.AttList.Add(New SettingHelper.PropertyPair.Att("tlayer", item.TlayerName))
+                    LayerProperty.AttList.Add(New SettingHelper.PropertyPair.Att("remark", item.RemarkStr))
+                    setting.PropertyList.Add(LayerProperty)
                 End If
             Next
             setting.Save(Path)

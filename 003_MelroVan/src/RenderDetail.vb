@@ -68,7 +68,7 @@ Public Class RenderDetail
     ''' <summary>
     ''' Fields are filled first and images are loaded last, after the access check in LoadImage.
     ''' </summary>
-    Private Sub AutoCADDetail_CurrentIndexChanged(ByVal CurrentIndex As Integer) Handles Me.CurrentIndexChanged
+    Private Sub RenderDetail_CurrentIndexChanged(ByVal CurrentIndex As Integer) Handles Me.CurrentIndexChanged
         ' Each newly shown set starts scrolled to the top.
         LeftSV.ScrollToHome()
         If CurrentTile IsNot Nothing Then
@@ -266,7 +266,7 @@ Public Class RenderDetail
     ''' The result goes to the set the request was made for, and to the button only while it is shown.
     ''' </summary>
     Private Sub removefavsub(ByVal Tile As RenderTileClass)
-        If RenderAPI.RemoveFav(CStr(Tile.ID)) Then
+        If RenderAPI.RemoveFav(Tile.ID) Then
             Me.Dispatcher.Invoke(Sub()
                                      Toast.Show(CommonConstant.MainForm, "取消收藏", Toast.Dock.bottom, New Thickness(0, 0, 0, 70))
                                      If Tile.Equals(CurrentTile) Then favbutton.IsChecked = False
@@ -279,7 +279,7 @@ Public Class RenderDetail
                              End Sub)
     End Sub
     Private Sub collectsub(ByVal Tile As RenderTileClass)
-        If RenderAPI.AddFav(CStr(Tile.ID)) Then
+        If RenderAPI.AddFav(Tile.ID) Then
             Me.Dispatcher.Invoke(Sub()
                                      Toast.Show(CommonConstant.MainForm, "收藏成功", Toast.Dock.bottom, New Thickness(0, 0, 0, 70))
                                      If Tile.Equals(CurrentTile) Then favbutton.IsChecked = True

@@ -49,7 +49,7 @@ Partial Public Class RenderImageEditor
                     Try
                         ' The first picture added while no tile is cover becomes the cover. This
                         ' runs before Temp is cleared.
-                        If (CType(Parent, WrapPanel).Children.Cast(Of Object).Select(Function(EI As Object) CType(EI, RenderImageEditor)).Where(Function(EI As RenderImageEditor) EI.IsCover).ToArray.Count = 0) Then
+                        If (CType(Parent, WrapPanel).Children.Cast(Of RenderImageEditor).Where(Function(EI As RenderImageEditor) EI.IsCover).ToArray.Count = 0) Then
                             IsCover = True
                         End If
                     Catch ex As Exception
@@ -92,9 +92,9 @@ Partial Public Class RenderImageEditor
         ' Removing first keeps this tile out of the query. The first remaining picture then
         ' becomes cover, which clears any other cover. With none left, nothing is set.
         pa.Children.Remove(Me)
-        Dim m() As RenderImageEditor = pa.Children.Cast(Of Object).Select(Function(EI As Object) CType(EI, RenderImageEditor)).Where(Function(EI As RenderImageEditor) Not EI.Temp).ToArray
-        If m.Count > 0 Then
-            m.First.IsCover = True
+        Dim Pictures() As RenderImageEditor = pa.Children.Cast(Of RenderImageEditor).Where(Function(EI As RenderImageEditor) Not EI.Temp).ToArray
+        If Pictures.Count > 0 Then
+            Pictures.First.IsCover = True
         End If
     End Sub
     Private Sub RenderImageEditor_MouseEnter(sender As Object, e As MouseEventArgs) Handles Me.MouseEnter

@@ -110,7 +110,6 @@ Partial Public Class RenderTile
     End Sub
 
     Dim ImageLoaded As Boolean = False
-    Dim T As Threading.Thread
 
     ''' <summary>
     ''' Loaded can fire again when the tile is re-added to the visual tree; the flag limits this to

@@ -20,8 +20,7 @@ Public Class SettingControl
                 Dim RelPoint As New Point(0, Me.ScrollV.VerticalOffset)
                 ' Adding the current offset gives the section top in content coordinates: a border
                 ' 120 below the viewport at offset 300 targets 420.
-                Dim yy = TheBoard.TransformToVisual(Me.ScrollV).Transform(RelPoint)
-                Dim offset As Double = yy.Y
+                Dim offset As Double = TheBoard.TransformToVisual(Me.ScrollV).Transform(RelPoint).Y
                 ScrollTo(Me.ScrollV.VerticalOffset, offset)
             Catch ex As Exception
                 ' No animation will clear the flag, so reset it here or scroll sync stops.
@@ -59,13 +58,11 @@ Public Class SettingControl
                 TheRB = RBList.Last
             Else
                 For Ind = 0 To Me.BoardList.Count - 1
-                    Dim TheBoard As Border = Me.BoardList(Ind)
-                    Dim TheRB_Temp As RadioButton = Me.RBList(Ind)
                     Dim offset As Double = OffsetList(Ind)
                     ' A section matches within 50 of its stored top; between sections the
                     ' selection stays.
                     If Math.Abs(Me.ScrollV.VerticalOffset - offset) < 50 Then
-                        TheRB = TheRB_Temp
+                        TheRB = Me.RBList(Ind)
                         Exit For
                     End If
                 Next
@@ -81,10 +78,10 @@ Public Class SettingControl
             If TypeOf Ele Is RadioButton Then
                 Dim TheBoard As Border = DirectCast(Ele, RadioButton).Tag
                 Dim RelPoint As New Point(0, Me.ScrollV.VerticalOffset)
-                Dim yy = TheBoard.TransformToVisual(Me.ScrollV).Transform(RelPoint)
+                Dim BoardTop = TheBoard.TransformToVisual(Me.ScrollV).Transform(RelPoint)
                 Me.BoardList.Add(TheBoard)
                 Me.RBList.Add(Ele)
-                Me.OffsetList.Add(yy.Y)
+                Me.OffsetList.Add(BoardTop.Y)
             End If
         Next
         CachePath.Text = CommonConstant.CachePath
@@ -97,9 +94,9 @@ Public Class SettingControl
     End Sub
 
     Private Sub BackThreadSub()
-        Dim DirSapce As Long = FileOrDirSapce.GetDirectorySpace(CommonConstant.CachePath)
+        Dim CacheSize As Long = FileOrDirSapce.GetDirectorySpace(CommonConstant.CachePath)
         Me.Dispatcher.Invoke(Sub()
-                                 Me.CacheSie.Content = FileOrDirSapce.BtoGB(DirSapce)
+                                 Me.CacheSie.Content = FileOrDirSapce.BtoGB(CacheSize)
                              End Sub)
     End Sub
 
@@ -115,19 +112,18 @@ Public Class SettingControl
     End Sub
 
     Private Sub Feedback_Click(sender As Object, e As RoutedEventArgs)
-        Dim MyInst As New FeedBackForm With {.Owner = CommonConstant.MainForm}
-        MyInst.ShowDialog()
+        Dim Form As New FeedBackForm With {.Owner = CommonConstant.MainForm}
+        Form.ShowDialog()
     End Sub
 
     Private Sub Hyperlink_RequestNavigate(sender As Object, e As Navigation.RequestNavigateEventArgs)
-        Dim temp = sender
-        Dim h = DirectCast(temp, Documents.Hyperlink)
+        Dim Link = DirectCast(sender, Documents.Hyperlink)
         Try '防止用户拔掉网线后点击连接报错
-            Process.Start(h.NavigateUri.AbsoluteUri)
+            Process.Start(Link.NavigateUri.AbsoluteUri)
         Catch ex As Exception
             Try
                 ' If Internet Explorer also fails, the click does nothing.
-                Process.Start("iexplore.exe", h.NavigateUri.AbsoluteUri)
+                Process.Start("iexplore.exe", Link.NavigateUri.AbsoluteUri)
             Catch ex2 As Exception
 
             End Try
